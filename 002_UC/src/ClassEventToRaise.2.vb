@@ -9,7 +9,7 @@ Friend Class SimpleEventClass
         DebugSent
         DC
         TPLWriteDone
-        TPLoopOK
+        TPLLoopOK
         TPLChanged
         AlarmOnBus2
         NeedPolling

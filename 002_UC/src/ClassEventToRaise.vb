@@ -23,7 +23,7 @@ Class ClassEventToRaise
         NeedPolling = 5
         GotEvent = 6
         AlarmOnBus2 = 7
-        ErrorEvent = 8
+        errortrt = 8
         DC = 9
         DebugSent = 10
         UCDebugInfo = 11

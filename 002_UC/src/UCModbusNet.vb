@@ -1166,6 +1166,168 @@ errors:
 
     End Function
 
+    ''' <summary>
+    ''' Response handling, called by ToSend after each transaction that went out or was simulated.
+    ''' It waits for the driver's answer (at most myTimeout ms, without limit while listening), takes
+    ''' it with MODBUSResponse and handles it by the kind of transaction. Its events are queued on
+    ''' ColEventsToRaise for SendEvents. It then leaves the line idle and wakes ToSend for the next
+    ''' pass; only a sync query still to retry keeps lastQueryType, on which ToSend's retry selects.
+    ''' A simulated transaction (no connection) counts as answered with result 0 and no data; for a
+    ''' loop it is only passed over, since ToSendReconnect reports the loops while disconnected.
+    ''' </summary>
+    Private Sub Notification()
+
+        Dim queryType As QueryTypes
+        Dim wasSimulated As Boolean
+        Dim result As Integer
+        Dim answerMsg As ModuleModBus.ModbusMsg
+        Dim data() As Short = Nothing
+        Dim changed As Boolean
+        Dim clb As ClassLoopBuff
+        Dim objLoopData As ClassLoopData
+        Dim cwob As ClassWriteOnceBuff
+        Dim lpSystemTime As ModuleModBus.SYSTEMTIME
+        Dim Localindex As Integer
+
+        On Error GoTo errors
+
+        queryType = lastQueryType
+        If queryType = QueryTypes.QueryListen Then
+            NotificationMutex.WaitOne()
+        Else
+            NotificationMutex.WaitOne(myTimeout, False)
+        End If
+        NotificationMutex.Reset()
+        DebugString("Notification:: answer for " & queryType & vbCrLf, DebugLevelType.Detailed)
+
+        wasSimulated = Simulated
+        Simulated = False
+        If wasSimulated Then
+            result = 0
+            data = New Short() {}
+        Else
+            result = TakeAnswer(answerMsg, data)
+        End If
+
+        Select Case queryType
+            Case QueryTypes.QueryLoop
+                clb = cl.Item(currentIndex)
+                objLoopData = cl.loopData(clb.Key)
+                If wasSimulated Or clb.ToDelete Then
+                    IncrementCurrentIndex()
+                ElseIf result = 0 Then
+                    If objLoopData.isErrorRaised Then
+                        AddEventToCollection(ClassEventToRaise.RaiseTypes.TPLLoopOK, 0, clb.Key)
+                    End If
+                    objLoopData.NoError()
+                    objLoopData.ToRetry = False
+                    clb.ToRetry = False
+                    clb.NbrRetry = 0
+                    If data.Length = 0 Then
+                        clb.IncrementEmptyMessageCounter()
+                    Else
+                        clb.ResetEmptyMessageCounter()
+                    End If
+                    changed = data.Length > 0 AndAlso compareData(cl.data(clb.Key), data)
+                    If changed Then cl.data(clb.Key) = data
+                    ' GetLoopPosition reads the index already moved on.
+                    IncrementCurrentIndex()
+                    If changed Then
+                        AddEventToCollection(ClassEventToRaise.RaiseTypes.TPLLoopPosition, GetLoopPosition(clb.Key), clb.Key)
+                        AddEventToCollection(ClassEventToRaise.RaiseTypes.TPLChanged, 0, clb.Key, , , , , data)
+                    End If
+                Else
+                    objLoopData.NewError()
+                    clb.NbrRetry = clb.NbrRetry + 1
+                    If objLoopData.ErrorToRaise Then
+                        objLoopData.ErrorRaised()
+                        AddEventToCollection(ClassEventToRaise.RaiseTypes.TPLErrorLoop, result, clb.Key)
+                    End If
+                    If objLoopData.MaxRetryReached Then
+                        ' This round of retries is over; the loop comes again in its turn.
+                        objLoopData.ToRetry = False
+                        clb.ToRetry = False
+                        IncrementCurrentIndex()
+                    Else
+                        ' Polled again on the next pass, after RetryDelay.
+                        objLoopData.ToRetry = True
+                        clb.ToRetry = True
+                    End If
+                End If
+                LastPollingDate = Now
+                ModuleModBus.GetSystemTime(lpSystemTime)
+                LastPollingDateMs = lpSystemTime.wMilliseconds
+
+                For Localindex = cl.Count To 1 Step -1
+                    If cl.Item(Localindex).ToDelete Then
+                        cl.Remove(Localindex)
+                        If Localindex < currentIndex Then currentIndex = currentIndex - 1
+                    End If
+                Next
+                If currentIndex > cl.Count Then currentIndex = 1
+
+            Case QueryTypes.QueryRead, QueryTypes.Querywrite
+                If result = 0 Then
+                    lastSyncSent.ToRetry = False
+                    ' AnswerData first: the waiting ReadSync or WriteSync reads it once Result is set.
+                    lastSyncSent.AnswerData = data
+                    lastSyncSent.Result = 0
+                Else
+                    lastSyncSent.nbRetry = lastSyncSent.nbRetry + 1
+                    lastSyncSent.ToRetry = lastSyncSent.nbRetry < maxRetry
+                    If Not lastSyncSent.ToRetry Then lastSyncSent.Result = result
+                End If
+
+            Case QueryTypes.QueryWriteAsync
+                cwob = WriteOnceBuff.Item(1)
+                If result <> 0 And cwob.nbRetry < maxRetry Then
+                    ' Stays first in WriteOnceBuff and goes out again.
+                    cwob.nbRetry = cwob.nbRetry + 1
+                Else
+                    WriteOnceBuff.Remove(1)
+                    AddEventToCollection(ClassEventToRaise.RaiseTypes.TPLWriteDone, result, "", , , , , , cwob.ID)
+                End If
+
+            Case QueryTypes.QueryListen
+                ' The driver gives the event kind in CmdId, as the number of the event to raise:
+                ' NeedPolling, GotEvent or AlarmOnBus2. Other kinds are dropped.
+                Do While result = 0
+                    ListenEventReceivedDate = Now
+                    Select Case answerMsg.CmdId
+                        Case ClassEventToRaise.RaiseTypes.NeedPolling, ClassEventToRaise.RaiseTypes.GotEvent, ClassEventToRaise.RaiseTypes.AlarmOnBus2
+                            AddEventToCollection(answerMsg.CmdId, 0, "", answerMsg.SlaveId, , , , data)
+                    End Select
+                    result = TakeAnswer(answerMsg, data)
+                Loop
+        End Select
+
+finish:
+        If Not (lastSyncSent.ToRetry And (queryType = QueryTypes.QueryRead Or queryType = QueryTypes.Querywrite)) Then
+            lastQueryType = QueryTypes.QueryNone
+        End If
+        SetToSendMutex("Notification")
+        Return
+
+errors:
+        RaiseEventAsync(New errortrtClass(Err.Number, Err.Description, "UCModbusNet Notification - m_NetID " & m_NetID), ToSendasyncOp)
+        Resume finish
+    End Sub
+
+    ''' <summary>
+    ''' One answer from the driver: its result, with answerMsg and data holding the message and the
+    ''' registers given (none unless the result is 0).
+    ''' </summary>
+    Private Function TakeAnswer(ByRef answerMsg As ModuleModBus.ModbusMsg, ByRef data() As Short) As Integer
+        Dim answer(220) As Short
+        Dim answerLength As Short
+
+        answerLength = answer.Length
+        TakeAnswer = MODBUSResponse(IdConnect, answerMsg, answer(0), answerLength)
+        If TakeAnswer <> 0 Then answerLength = 0
+        ReDim Preserve answer(answerLength - 1)
+        data = answer
+    End Function
+
 #Region "Reconnection   "
 
     ''' <summary>
@@ -1279,7 +1441,7 @@ errors:
 
 #End Region
 
-    Private Sub AddEventToCollection(ByVal EventType As ClassEventToRaise.RaiseTypes, ByVal Result As Long, ByVal Key As String, Optional ByVal CtrAddress As Long = 0, Optional ByVal ErrorNumber As String = "", Optional ByVal ErrorDesc As String = "", Optional ByVal Location As String = "")
+    Private Sub AddEventToCollection(ByVal EventType As ClassEventToRaise.RaiseTypes, ByVal Result As Long, ByVal Key As String, Optional ByVal CtrAddress As Long = 0, Optional ByVal ErrorNumber As String = "", Optional ByVal ErrorDesc As String = "", Optional ByVal Location As String = "", Optional ByVal data() As Short = Nothing, Optional ByVal MsgID As String = "")
 
         Dim [raiseevent] As New ClassEventToRaise
 
@@ -1289,6 +1451,11 @@ errors:
         [raiseevent].ErrorNumber = ErrorNumber
         [raiseevent].Location = Location
         [raiseevent].CtrAddress = CtrAddress
+        [raiseevent].MsgID = MsgID
+        If Not data Is Nothing Then
+            [raiseevent].data = data
+            [raiseevent].MsgLength = UBound(data) + 1
+        End If
 
         Monitor.Enter(ColEventsToRaise)
         ColEventsToRaise.Add([raiseevent])
@@ -1472,7 +1639,8 @@ errors:
             End If
         End While
         DebugString(Now & " Write Sync exited normally" & vbCrLf, DebugLevelType.Functional)
-
+        AnswerData = WriteSy.AnswerData
+        WriteSync = WriteSy.Result
 
         Return WriteSync
 
@@ -1727,13 +1895,13 @@ errors:
         If Definitif Then
             myTime = Now
             Pause(1)
-            AppName = myLocalPath & "udp_conf.exe /ip:" & pIP_Addr & " /cd:_BR" & newBaudrate & " /ex"
+            AppName = myLocalPath & "\udp_conf.exe /ip:" & pIP_Addr & " /cd:_BR" & newBaudrate & " /ex"
             TaskID = Shell(AppName, AppWinStyle.MinimizedFocus)
             TaskCheck = AsyncShell.WaitOnProgram(TaskID, False)
             Pause(1)
             DebugString("SetTibboBaudRate " & DateDiff("s", myTime, Now), DebugLevelType.Detailed)
         Else
-            AppName = myLocalPath & "udp_conf.exe /ip:" & pIP_Addr & " /cd:PBR" & newBaudrate & " /ex"
+            AppName = myLocalPath & "\udp_conf.exe /ip:" & pIP_Addr & " /cd:PBR" & newBaudrate & " /ex"
             TaskID = Shell(AppName, AppWinStyle.MinimizedFocus)
             TaskCheck = AsyncShell.WaitOnProgram(TaskID, False)
         End If
@@ -2190,7 +2358,7 @@ errors:
         If ModemIndex = -1 Then
 
             'Msg.Exe file has to be started in separate process
-            Shell(localFolder & "Msg.exe  No Such Modem Installed", AppWinStyle.NormalFocus)
+            Shell(localFolder & "\Msg.exe  No Such Modem Installed", AppWinStyle.NormalFocus)
         End If
 
         newString = "0123456789012345678901234567890123456789012345678901234567890"
@@ -2822,7 +2990,7 @@ errors:
                 RaiseEventAsync(New errortrtClass("--1", Now & " Reset Tibbo No:" & TCPReconnectCount, "UCModbusNet WriteData"), ToSendasyncOp)
 
                 If System.Net.IPAddress.TryParse(pIP_Addr, Nothing) Then
-                    timeouts = Shell(myLocalPath & "udp_conf.exe /ip:" & pIP_Addr & " /cd:_LR /ex", AppWinStyle.MinimizedFocus)
+                    timeouts = Shell(myLocalPath & "\udp_conf.exe /ip:" & pIP_Addr & " /cd:_LR /ex", AppWinStyle.MinimizedFocus)
                     timeouts = AsyncShell.WaitOnProgram(timeouts, False)
                 End If
 
@@ -2962,8 +3130,9 @@ errors:
     End Sub
 
     ''' <summary>
-    ''' CodeBase is a URI, so GetDirectoryName leaves "file:\" in front of the folder, and that
-    ''' prefix is cut off. Example: "file:\C:\App" becomes "C:\App". If uc.dll cannot be read,
+    ''' CodeBase is a URI, so GetDirectoryName leaves "file:\" (under Mono "file:") in front of the
+    ''' folder, and that prefix is cut off. Example: "file:\C:\App" becomes "C:\App", and "file:/app"
+    ''' becomes "/app". If uc.dll cannot be read,
     ''' GetVersion stays Nothing.
     ''' </summary>
     Private Sub GetComponentVersion()
@@ -2976,11 +3145,12 @@ errors:
 
         Dim ret As Integer
 
-        ret = InStr(localFolder, "file:\", CompareMethod.Binary)
+        ret = InStr(localFolder, "file:", CompareMethod.Binary)
         If ret > 0 Then
-            localFolder = Mid(localFolder, (ret + 6))
+            localFolder = Mid(localFolder, (ret + 5))
+            If Strings.Left(localFolder, 1) = "\" Then localFolder = Mid(localFolder, 2)
         End If
-        executionFiles = localFolder & "\uc.dll"
+        executionFiles = localFolder & "\UC.dll"
 
         Try
             execFileVersion = FileVersionInfo.GetVersionInfo(executionFiles)
