@@ -1936,8 +1936,8 @@ errors:
 
     ''' <summary>
     ''' Splits the password's hex digits into four bytes, Byte1 highest. Example: &amp;H12345678
-    ''' gives Byte1 &amp;H12, Byte2 &amp;H34, Byte3 &amp;H56, Byte4 &amp;H78. A negative value also
-    ''' yields eight digits, since Hex gives the two's-complement form.
+    ''' gives Byte1 &amp;H12, Byte2 &amp;H34, Byte3 &amp;H56, Byte4 &amp;H78, and &amp;H4D2 gives 0, 0, 4
+    ''' and &amp;HD2. A negative value yields eight digits, since Hex gives the two's-complement form.
     ''' </summary>
     Private Function PreparePasswordStruct(ByVal Activated As Byte, ByVal lPassword As Integer) As ModuleModBus.PasswordParams
         On Error GoTo errors
@@ -1950,14 +1950,20 @@ errors:
         lpPasswordParams.Byte4 = COM.Hex2Dec(Strings.Right(HexaValue, 2))
         If Len(HexaValue) > 2 Then
             HexaValue = Strings.Left(HexaValue, Len(HexaValue) - 2)
+        Else
+            HexaValue = ""
         End If
         lpPasswordParams.Byte3 = COM.Hex2Dec(Strings.Right(HexaValue, 2))
         If Len(HexaValue) > 2 Then
             HexaValue = Strings.Left(HexaValue, Len(HexaValue) - 2)
+        Else
+            HexaValue = ""
         End If
         lpPasswordParams.Byte2 = COM.Hex2Dec(Strings.Right(HexaValue, 2))
         If Len(HexaValue) > 2 Then
             HexaValue = Strings.Left(HexaValue, Len(HexaValue) - 2)
+        Else
+            HexaValue = ""
         End If
         lpPasswordParams.Byte1 = COM.Hex2Dec(HexaValue)
 

@@ -12,8 +12,9 @@
      number is 1 or more.
    - Event mode: DeviceReportEvent, the one export that the real driver lacks, is the device side:
      it hands a controller event (address, kind, data) to every connection in event mode, whose
-     MODBUSResponse then returns it with SlaveId = address and CmdId = kind. StopEventMode calls
-     the callback too, so a wait for events ends.
+     MODBUSResponse then returns it with SlaveId = address and CmdId = kind. StopEventMode is answered
+     too (the callback, 20 ms later from another thread), so a wait for events ends; events
+     received before stay to be taken.
    - Modem: one line device; dialling it connects.
    - Timeouts, serial settings, password and debug level are stored and success returned. */
 #include <arpa/inet.h>
@@ -176,8 +177,8 @@ static int transact(int id, const ModbusMsg *msg, const short *data)
 int PollMODBUS(int id, ModbusMsg *msg) { return transact(id, msg, NULL); }
 int WriteMODBUS(int id, ModbusMsg *msg, short *data) { return transact(id, msg, data); }
 
-/* The next controller event in event mode, else the kept answer; size holds the room in data
-   and receives the number of registers given. */
+/* The kept answer, else the next controller event received; size holds the room in data and
+   receives the number of registers given. */
 int MODBUSResponse(int id, ModbusMsg *msg, short *data, short *size)
 {
     Connection *c;
@@ -186,8 +187,8 @@ int MODBUSResponse(int id, ModbusMsg *msg, short *data, short *size)
     pthread_mutex_lock(&lock);
     c = find(id);
     if (!c) result = MB_NOT_CONNECTED;
-    else if (c->eventMode && c->eventCount > 0) answer = &c->events[0];
     else if (c->answered) { answer = &c->answer; c->answered = 0; }
+    else if (c->eventCount > 0) answer = &c->events[0];
     if (answer) {
         int count = answer->count < *size ? answer->count : *size;
         *msg = answer->msg;
@@ -208,13 +209,21 @@ int StartEventMode(int id)
     return 0;
 }
 
+/* The converter's answer to the stop command, a moment later on the line's own thread. */
+static void *answer_stop(void *id)
+{
+    usleep(20000);
+    call_back((int)(long)id);
+    return NULL;
+}
+
 int StopEventMode(int id)
 {
+    pthread_t thread;
     Connection *c = find(id);
     if (!c) return MB_NOT_CONNECTED;
     c->eventMode = 0;
-    c->eventCount = 0;
-    call_back(id);
+    if (pthread_create(&thread, NULL, answer_stop, (void *)(long)id) == 0) pthread_detach(thread);
     return 0;
 }
 
