@@ -1230,7 +1230,8 @@ errors:
                     End If
                     changed = data.Length > 0 AndAlso compareData(cl.data(clb.Key), data)
                     If changed Then cl.data(clb.Key) = data
-                    ' GetLoopPosition reads the index already moved on.
+                    ' GetLoopPosition reads the index already moved on. The position goes just before
+                    ' the data, so a key polled by several requests tells which one changed.
                     IncrementCurrentIndex()
                     If changed Then
                         AddEventToCollection(ClassEventToRaise.RaiseTypes.TPLLoopPosition, GetLoopPosition(clb.Key), clb.Key)
@@ -1258,6 +1259,7 @@ errors:
                 ModuleModBus.GetSystemTime(lpSystemTime)
                 LastPollingDateMs = lpSystemTime.wMilliseconds
 
+                ' Loops marked ToDelete (RemoveLoop, RemoveALLLoop, five empty answers) leave cl here.
                 For Localindex = cl.Count To 1 Step -1
                     If cl.Item(Localindex).ToDelete Then
                         cl.Remove(Localindex)
@@ -1273,6 +1275,7 @@ errors:
                     lastSyncSent.AnswerData = data
                     lastSyncSent.Result = 0
                 Else
+                    ' Sync queries and WriteOnce writes get maxRetry tries in all, as loops do.
                     lastSyncSent.nbRetry = lastSyncSent.nbRetry + 1
                     lastSyncSent.ToRetry = lastSyncSent.nbRetry < maxRetry
                     If Not lastSyncSent.ToRetry Then lastSyncSent.Result = result
@@ -1280,12 +1283,12 @@ errors:
 
             Case QueryTypes.QueryWriteAsync
                 cwob = WriteOnceBuff.Item(1)
-                If result <> 0 And cwob.nbRetry < maxRetry Then
-                    ' Stays first in WriteOnceBuff and goes out again.
-                    cwob.nbRetry = cwob.nbRetry + 1
-                Else
+                If result = 0 Or cwob.nbRetry + 1 >= maxRetry Then
                     WriteOnceBuff.Remove(1)
                     AddEventToCollection(ClassEventToRaise.RaiseTypes.TPLWriteDone, result, "", , , , , , cwob.ID)
+                Else
+                    ' Stays first in WriteOnceBuff and goes out again.
+                    cwob.nbRetry = cwob.nbRetry + 1
                 End If
 
             Case QueryTypes.QueryListen

@@ -180,6 +180,8 @@ Public Class UCModbusNetTests
             Assert.True(host.WaitFor("TPLWriteDone Twice: 0"))
             Assert.Equal(0, host.Modbus.ReadSync(19, 3, 0, 2, "Check", answer))
             Assert.Equal({1S, 2S}, answer)
+            host.Modbus.WriteOnce(252, 16, 0, 1, {1S}, "Lost", 0, False)
+            Assert.True(host.WaitFor("TPLWriteDone Lost: " & &H107))
         End Using
     End Sub
 
