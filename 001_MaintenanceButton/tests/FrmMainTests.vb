@@ -44,6 +44,17 @@ Public Class FrmMainTests
         Return CType(form.Controls.Find(name, True)(0), T)
     End Function
 
+    ''' <summary>Clicks the button once the window lets it be used.</summary>
+    Private Sub Press(ByVal name As String)
+        Dim button As Button = Find(Of Button)(name)
+        Dim endTime As Date = Now.AddSeconds(10)
+        Do Until button.CanSelect Or Now > endTime
+            Application.DoEvents()
+            Threading.Thread.Sleep(20)
+        Loop
+        button.PerformClick()
+    End Sub
+
     Private Sub WriteFile(ByVal relativePath As String, Optional ByVal age As Integer = 0)
         Dim file As String = Path.Combine(folder, relativePath)
         Directory.CreateDirectory(Path.GetDirectoryName(file))
@@ -72,7 +83,7 @@ Public Class FrmMainTests
 
     ''' <summary>Presses Backup and gives the archive's files, relative to the installation.</summary>
     Private Function BackupEntries() As String()
-        Find(Of Button)("btnBackup").PerformClick()
+        Press("btnBackup")
         Dim prefix As String = folder.TrimStart("/"c) & "/"
         Using archive As ZipArchive = ZipFile.OpenRead(ArchivePath())
             Return archive.Entries.Select(Function(entry) entry.FullName.Replace(prefix, "")).Where(Function(name) Not name.EndsWith("/")).OrderBy(Function(name) name, StringComparer.Ordinal).ToArray()
@@ -141,7 +152,7 @@ Public Class FrmMainTests
                                 End Sub
         answer.Start()
 
-        Find(Of Button)("btnBrowse").PerformClick()
+        Press("btnBrowse")
 
         Assert.Equal(defaultName, Path.GetFileName(shownName.Replace("\", "/")))
         Assert.Equal(folder & "/Backup/chosen.zip", ArchivePath())
@@ -202,7 +213,7 @@ Public Class FrmMainTests
         IO.File.Delete(Path.Combine(folder, "zip.exe"))
         Open()
 
-        Find(Of Button)("btnBackup").PerformClick()
+        Press("btnBackup")
 
         Assert.Contains("Zip.exe not found!", Log())
         Assert.False(Directory.Exists(Path.Combine(folder, "Backup")))
