@@ -134,7 +134,7 @@ Namespace DotNetTools
                         ' The process has ended meanwhile.
                     End Try
                 Next
-                Threading.Thread.Sleep(100)
+                If attempt = 1 Then Threading.Thread.Sleep(100)
             Next
             Return False
         End Function
