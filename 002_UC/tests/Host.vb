@@ -45,6 +45,13 @@ Friend Class Host
         Return CType(listener.LocalEndpoint, IPEndPoint).Port
     End Function
 
+    ''' <summary>A loopback port where nothing listens.</summary>
+    Public Shared Function UnusedPort() As Integer
+        Dim listener As TcpListener = Converter()
+        UnusedPort = PortOf(listener)
+        listener.Stop()
+    End Function
+
     Public Sub ConnectTCP(ByVal converter As TcpListener)
         Modbus.ConnectTCP("127.0.0.1", PortOf(converter), 500, 0)
     End Sub

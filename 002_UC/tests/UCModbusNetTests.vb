@@ -41,9 +41,7 @@ Public Class UCModbusNetTests
 
     <Fact>
     Public Sub ConnectTCPRetriesUntilTheConverterAnswersAndReportsTheLoopsMeanwhile()
-        Dim converter As TcpListener = Host.Converter()
-        Dim port As Integer = Host.PortOf(converter)
-        converter.Stop()
+        Dim port As Integer = Host.UnusedPort()
         Using host As New Host()
             host.Modbus.WaitNextPing = 1
             host.Modbus.minSecondError = 1
@@ -52,19 +50,17 @@ Public Class UCModbusNetTests
 
             Assert.True(host.WaitFor("TPLErrorLoop Retried: " & &H107))
             Assert.False(host.WaitFor("TPLChanged", 2))
-            converter = Host.Converter(port)
+            Dim converter As TcpListener = Host.Converter(port)
             ' Only a connected line gives the device's registers; without one the read is simulated.
             Dim answer() As Short = Nothing
             Assert.True(Host.WaitUntil(Function() host.Modbus.ReadSync(11, 3, 0, 2, Guid.NewGuid().ToString(), answer) = 0 AndAlso answer.Length = 2))
+            converter.Stop()
         End Using
-        converter.Stop()
     End Sub
 
     <Fact>
     Public Sub StopConnectingEndsTheTries()
-        Dim converter As TcpListener = Host.Converter()
-        Dim port As Integer = Host.PortOf(converter)
-        converter.Stop()
+        Dim port As Integer = Host.UnusedPort()
         Using host As New Host()
             host.Modbus.WaitNextPing = 1
             host.Modbus.AddLoop("Stopped", 12, 3, 0, 1, {0S})
@@ -72,10 +68,10 @@ Public Class UCModbusNetTests
             Assert.True(Host.WaitUntil(Function() host.Modbus.TriedToConnect))
 
             host.Modbus.StopConnecting()
-            converter = Host.Converter(port)
+            Dim converter As TcpListener = Host.Converter(port)
             Assert.False(host.WaitFor("TPLChanged", 4))
+            converter.Stop()
         End Using
-        converter.Stop()
     End Sub
 
     <Fact>
