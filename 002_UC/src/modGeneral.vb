@@ -103,6 +103,7 @@ e:
             sDec = Mid(0.5, 2, 1)
             s = Replace(s, ".", sDec)
         End If
+        If IsNumeric(s) Then Return Date.FromOADate(CDbl(s))
         Return (CDate(s))
     End Function
 

@@ -89,6 +89,7 @@ Public Class RulesTests
         Dim moment As New Date(2024, 2, 29, 12, 30, 15)
         Assert.Equal("2.5", Date2Str(New Date(1900, 1, 1, 12, 0, 0)))
         Assert.Equal(moment, Str2Date("2024-02-29 12:30:15"))
+        Assert.Equal(moment, Str2Date(Date2Str(moment)))
         Assert.Equal(90, StrCmpDate(moment.AddSeconds(90), moment))
 
         Assert.Equal(DBNull.Value, IIfEmpty(""))
