@@ -1,15 +1,15 @@
 Friend Module AsyncShell
 
-    Private Declare Function OpenProcess Lib "kernel32" (ByVal dwDesiredAccess As Long, _
-        ByVal bInheritHandle As Long, ByVal dwProcessId As Long) As Long
+    Private Declare Function OpenProcess Lib "kernel32" (ByVal dwDesiredAccess As Integer, _
+        ByVal bInheritHandle As Integer, ByVal dwProcessId As Integer) As IntPtr
 
     Private Declare Function GetExitCodeProcess Lib "kernel32" _
-        (ByVal hProcess As Long, ByVal lpExitCode As Long) As Long
+        (ByVal hProcess As IntPtr, ByRef lpExitCode As Integer) As Integer
 
     Private Declare Function WaitForSingleObject Lib "kernel32" _
-        (ByVal hHandle As Long, ByVal dwMilliseconds As Long) As Long
+        (ByVal hHandle As IntPtr, ByVal dwMilliseconds As Integer) As Integer
 
-    Public Declare Function CloseHandle Lib "Kernel32" (ByVal hObject As Long) As Long
+    Public Declare Function CloseHandle Lib "Kernel32" (ByVal hObject As IntPtr) As Integer
 
     Private Const PROCESS_ALL_ACCESS As Integer = &H1F0FFF
     Private Const WAIT_FAILED As Integer = -1
@@ -22,7 +22,7 @@ Friend Module AsyncShell
     ''' </summary>
     Public Function WaitOnProgram(ByVal idProg As Long, Optional ByVal WaitDead As Boolean = False) As Long
 
-        Dim nRet As Long, hProg As Long, lResult As Long
+        Dim nRet As Integer, hProg As IntPtr, lResult As Integer
 
 
         ' 5seg
@@ -33,7 +33,7 @@ Friend Module AsyncShell
         If WaitDead Then
             nRet = WaitForSingleObject(hProg, 5000)
             If nRet = WAIT_FAILED Then
-                WaitOnProgram = -1
+                lResult = WAIT_FAILED
             Else
                 GetExitCodeProcess(hProg, lResult)
             End If

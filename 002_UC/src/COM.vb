@@ -72,12 +72,12 @@ Module COM
     End Function
 
     ''' <summary>
-    ''' Each uppercase hex digit maps to four bits, and longer strings are expanded digit by digit,
-    ''' so "2F" gives "00101111".
+    ''' Each hex digit, in either case, maps to four bits, and longer strings are expanded digit by
+    ''' digit, so "2F" gives "00101111". Any other single character gives nothing.
     ''' </summary>
     Public Function Binaire(ByVal s As String) As String
         On Error Resume Next
-        Select Case s
+        Select Case UCase(s)
             Case "0" : Binaire = "0000"
             Case "1" : Binaire = "0001"
             Case "2" : Binaire = "0010"
@@ -95,7 +95,7 @@ Module COM
             Case "E" : Binaire = "1110"
             Case "F" : Binaire = "1111"
             Case Else
-                Binaire = Binaire(Mid$(s, 1, Len(s) - 1)) + Binaire(Mid$(s, Len(s), 1))
+                If Len(s) > 1 Then Binaire = Binaire(Mid$(s, 1, Len(s) - 1)) + Binaire(Mid$(s, Len(s), 1))
         End Select
     End Function
 

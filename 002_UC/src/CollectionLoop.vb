@@ -71,8 +71,8 @@ Public Class CollectionLoop
                 objData.StartInError()
             End If
         End If
-        ' Counted for every request added, whether the data entry is new or shared.
-        objData.RefCount = objData.RefCount + 1
+        ' Counted for every request that goes into mCol, whether the data entry is new or shared.
+        If Len(sKey) = 0 OrElse Not mCol.Contains(sKey) Then objData.RefCount = objData.RefCount + 1
         ' A duplicate sKey makes Collection.Add raise. Execution continues and the member is still
         ' returned.
         If Len(sKey) = 0 Then

@@ -77,7 +77,7 @@ Public Module ModuleModBus
     '/********************************************/
 
     Public Declare Sub GetSystemTime Lib "kernel32" (ByRef lpSystemTime As SYSTEMTIME)
-    Public Declare Function CallWindowProc Lib "user32" Alias "CallWindowProcA" (ByVal lpPrevWndFunc As IntPtr, ByVal hWnd As IntPtr, ByVal Msg As Long, ByVal wParam As Integer, ByVal lParam As Integer) As IntPtr
+    Public Declare Function CallWindowProc Lib "user32" Alias "CallWindowProcA" (ByVal lpPrevWndFunc As IntPtr, ByVal hWnd As IntPtr, ByVal Msg As Integer, ByVal wParam As Integer, ByVal lParam As Integer) As IntPtr
     ''' <summary>
     ''' Keep a reference to the delegate passed here for as long as the window uses it. Otherwise
     ''' the GC can collect it while native code still calls it.
@@ -113,7 +113,7 @@ Public Module ModuleModBus
     Public Declare Function WriteMODBUS Lib "modbusm.dll" Alias "_WriteMODBUS@12" (ByVal IdConnect As Integer, ByRef pMsg As ModbusMsg, ByRef DataArray As Short) As Integer
     Public Declare Function MODBUSResponse Lib "modbusm.dll" Alias "_MODBUSResponse@16" (ByVal IdConnect As Integer, ByRef pMsg As ModbusMsg, ByRef DataArray As Short, ByRef MaxArraySize As Short) As Integer
     Public Declare Function HookRspNotification Lib "modbusm.dll" Alias "_HookRspNotification@16" (ByVal IdConnect As Integer, ByVal hWnd As Integer, ByVal NotifyMsg As Integer, ByVal lEvent As Integer) As Integer
-    Public Declare Function HookCallback Lib "modbusm.dll" Alias "_HookCallback@1" (ByVal IdConnect As Integer) As Integer
+    Public Declare Function HookCallback Lib "modbusm.dll" Alias "_HookCallback@4" (ByVal IdConnect As Integer) As Integer
     Public Declare Function CloseConnection Lib "modbusm.dll" Alias "_CloseConnection@4" (ByVal IdConnect As Integer) As Short
     Public Declare Function new2ConnectDDS Lib "modbusm.dll" Alias "_ConnectDDS@24" (ByVal SvrIPaddr As Integer, ByVal PortNo As Integer, ByVal Timeout As Integer, ByRef pCfg As SerialConfig, ByVal DDSProtocol As Integer, ByRef Password As PasswordParams) As Integer
     ''' <summary>

@@ -751,9 +751,9 @@ Public Class UCModbusNet
             Case SimpleEventClass.EventType.TPLChanged
                 ' TPLChanged raised from here is serialized on TPLChangedObject. Data goes ByRef,
                 ' so a handler can change the array the event holds.
-                Monitor.Enter(TPLChangedObject)
-                RaiseEvent TPLChanged(anEvent.m_event.RaiseKey, anEvent.m_event.data)
-                Monitor.Exit(TPLChangedObject)
+                SyncLock TPLChangedObject
+                    RaiseEvent TPLChanged(anEvent.m_event.RaiseKey, anEvent.m_event.data)
+                End SyncLock
 
         End Select
 
@@ -1101,7 +1101,7 @@ errors:
 
         RaiseEventAsync(New errortrtClass(Err.Number, Err.Description, "UCModbusNet ToSend - m_NetID " & m_NetID), ToSendasyncOp)
 
-        GoTo NoToSendMutexSet
+        Resume NoToSendMutexSet
     End Sub
 
     ''' <summary>
@@ -2216,7 +2216,7 @@ errors:
 
     ''' <summary>
     ''' Closes the current connection, then connects only if a ping answers within
-    ''' options.PingTimeout. Returns -1 on a failed ping, a failed connect, or a call made while
+    ''' options.PingTimeout. Returns -1 on a failed ping (one that cannot be sent too), a failed connect, or a call made while
     ''' another is running. DuringReconnection is cleared on every exit. IP_Addr goes through
     ''' inet_addr, so it has to be a dotted IPv4 address. The callback is registered again for each
     ''' new connection id.
@@ -2243,9 +2243,11 @@ errors:
         TempAnswer = CloseConnection(IdConnect)
 
         IdConnect = 0
+        TempAnswer = -1
         Dim b(20) As Byte
 
 
+        If pingClient IsNot Nothing Then pingClient.Dispose()
         pingClient = New System.Net.NetworkInformation.Ping
 
         Dim lpPasswordParams As ModuleModBus.PasswordParams
@@ -3313,6 +3315,7 @@ errors:
                 ShouldReconnect = True
                 StopListen()
                 retorn = CloseConnection(IdConnect)
+                IdConnect = 0
                 StartListen()
                 NotificationMutex.Set()
             End If

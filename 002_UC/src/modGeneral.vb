@@ -10,11 +10,11 @@ Public Module modGeneral
     Public localFolder As String
     Public INIFILE As String
 
-    Public Declare Function timeGetTime Lib "winmm.dll" () As Long
+    Public Declare Function timeGetTime Lib "winmm.dll" () As Integer
     Public Declare Sub OutputDebugString Lib "kernel32" Alias "OutputDebugStringA" (ByVal lpBuffer As String)
     Public Declare Sub Sleep Lib "kernel32" (ByVal dwMilliseconds As Int32)
     'time capture specification 
-    Public Declare Function timeBeginPeriod Lib "winmm.dll" (ByVal uPeriod As Long) As Long
+    Public Declare Function timeBeginPeriod Lib "winmm.dll" (ByVal uPeriod As Integer) As Integer
 
     ''' <summary>
     ''' This checks wall-clock Now and sleeps 5 ms between checks. A zero or negative Seconds
@@ -157,12 +157,13 @@ e:
         ByteStr2Byte = Len(ByteStr)
     End Function
 
-    Public Function StrCmpDate(ByVal Date1 As Object, ByVal Date2 As Object) As Integer
+    Public Function StrCmpDate(ByVal Date1 As Object, ByVal Date2 As Object) As Long
         ' returns the seconds from Date2 to Date1:
         '   negative if  Date1  < Date2
         '   positive if  Date1  > Date2 
+        ' A null date counts as date 0 (30 Dec 1899).
         On Error Resume Next
-        StrCmpDate = DateDiff(DateInterval.Second, CDate(IIfNull0(Date2)), CDate(IIfNull0(Date1)))
+        StrCmpDate = DateDiff(DateInterval.Second, CDate(IIf(IsDBNull(Date2), Date.FromOADate(0), Date2)), CDate(IIf(IsDBNull(Date1), Date.FromOADate(0), Date1)))
     End Function
 
     Public Function MyByte2Str(ByVal Str() As Byte, Optional ByVal length As Long = 0) As String

@@ -63,6 +63,8 @@ Public Class RulesTests
         Assert.Equal("499602D2", COM.Dec2Hex("1234567890"))
         Assert.Equal("A", COM.Ascii("41"))
         Assert.Equal("00101111", COM.Binaire("2F"))
+        Assert.Equal("00101010", COM.Binaire("2a"))
+        Assert.Equal("0010", COM.Binaire("2G"))
         Assert.Equal("A", COM.Hexa("1010"))
         Assert.Equal("", COM.Hexa("2"))
         Assert.Equal("0005", COM.Zero(5, 4))
@@ -91,6 +93,7 @@ Public Class RulesTests
         Assert.Equal(moment, Str2Date("2024-02-29 12:30:15"))
         Assert.Equal(moment, Str2Date(Date2Str(moment)))
         Assert.Equal(90, StrCmpDate(moment.AddSeconds(90), moment))
+        Assert.True(StrCmpDate(moment, DBNull.Value) > 0)
 
         Assert.Equal(DBNull.Value, IIfEmpty(""))
         Assert.Equal(0, IIfEmpty0(""))

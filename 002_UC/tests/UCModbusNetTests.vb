@@ -59,6 +59,23 @@ Public Class UCModbusNetTests
     End Sub
 
     <Fact>
+    Public Sub AnAddressThatCannotBePingedKeepsReconnecting()
+        Dim converter As TcpListener = Host.Converter()
+        Using host As New Host()
+            host.Modbus.WaitNextPing = 1
+            host.Modbus.minSecondError = 1
+            host.ConnectTCP(converter)
+            host.Modbus.AddLoop("Moved", 29, 3, 0, 2, {0S})
+            Assert.True(host.WaitFor("TPLChanged Moved: 0 0"))
+
+            ' A mistyped address: the ping to it cannot even be sent.
+            host.Modbus.ConnectTCP("256.1.1.1", Host.PortOf(converter), 500, 0)
+            Assert.True(host.WaitFor("TPLErrorLoop Moved: " & &H107))
+        End Using
+        converter.Stop()
+    End Sub
+
+    <Fact>
     Public Sub StopConnectingEndsTheTries()
         Dim port As Integer = Host.UnusedPort()
         Using host As New Host()

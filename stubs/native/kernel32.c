@@ -37,10 +37,10 @@ void Sleep(int milliseconds)
     usleep(milliseconds * 1000);
 }
 
-/* Milliseconds since an unspecified start; the callers declare it As Long (64 bits). */
-long long timeGetTime(void)
+/* Milliseconds since an unspecified start, as a 32-bit DWORD that wraps around. */
+unsigned int timeGetTime(void)
 {
     struct timespec now;
     clock_gettime(CLOCK_MONOTONIC, &now);
-    return (long long)now.tv_sec * 1000 + now.tv_nsec / 1000000;
+    return (unsigned int)((long long)now.tv_sec * 1000 + now.tv_nsec / 1000000);
 }
