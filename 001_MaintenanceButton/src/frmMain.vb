@@ -360,16 +360,15 @@ Public Class frmMain
             btnExit.Enabled = True
             ControlBox = True
             ' Delete the backup file.
-            If chkDataBase.Checked Then
+            If chkDataBase.Checked AndAlso BackupMdbFileName <> "" Then
                 ' The quoting is undone to get the real path, and this runs only after zip has
-                ' finished with the file. The journal backup is deleted only when the database box
-                ' is checked too.
+                ' finished with the file. A failed request left no file to delete.
                 BackupMdbFileName = BackupMdbFileName.Replace(amLocalFolderWithQuotes, objIniLocalFolder)
                 File.Delete(BackupMdbFileName)
-                If objIni.DBType = 1 AndAlso chkJournalFiles.Checked Then
-                    JournalFileName = JournalFileName.Replace(amLocalFolderWithQuotes, objIniLocalFolder)
-                    File.Delete(JournalFileName)
-                End If
+            End If
+            If objIni.DBType = 1 AndAlso chkJournalFiles.Checked AndAlso JournalFileName <> "" Then
+                JournalFileName = JournalFileName.Replace(amLocalFolderWithQuotes, objIniLocalFolder)
+                File.Delete(JournalFileName)
             End If
             CType(sender, Button).Enabled = True
         Catch ex As Exception
@@ -468,7 +467,7 @@ Public Class frmMain
         Dim modResult As Long
 
         Try
-            modResult = timeWithWindow.Subtract(time).TotalDays Mod frequencyInSeconds
+            modResult = timeWithWindow.Subtract(time).TotalSeconds Mod frequencyInSeconds
 
             If modResult > windowInSeconds Then modResult = frequencyInSeconds - modResult
             RoughlyEquals = Math.Abs(modResult) < windowInSeconds
@@ -600,8 +599,8 @@ Public Class frmMain
             Loop
 
             If Not File.Exists(fileName) Then
-                WELDAVIKUtils.AddLog("The backup file = '" & bkupFileName & "' not created by Amadeus5!")
-                objComOper.SendErrorToAm5("0", "The backup file = '" & bkupFileName & "' not created by Amadeus5!", weldavikErrContext)
+                WELDAVIKUtils.AddLog("The backup file = '" & fileName & "' not created by Amadeus5!")
+                objComOper.SendErrorToAm5("0", "The backup file = '" & fileName & "' not created by Amadeus5!", weldavikErrContext)
                 MsgBox(DB_SAVE_OPERATION_FAILED, MsgBoxStyle.Information)
                 RequestBackupFile = ""
                 Exit Function

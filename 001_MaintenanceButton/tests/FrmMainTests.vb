@@ -193,7 +193,7 @@ Public Class FrmMainTests
 
         Dim entries As String() = BackupEntries()
 
-        ' The journal box stays checked, and its backup is deleted only along with the database's.
+        ' The journal box stays checked.
         Assert.Equal({"AME/OPC.log", "AME/new.log", "AME/old.log", "Backup/BackupEVT1.xml", "Backup/JournalBackup.mdb", "BackupEVT.xml"}, entries)
     End Sub
 
