@@ -2216,10 +2216,10 @@ errors:
 
     ''' <summary>
     ''' Closes the current connection, then connects only if a ping answers within
-    ''' options.PingTimeout. Returns -1 on a failed ping (one that cannot be sent too), a failed connect, or a call made while
-    ''' another is running. DuringReconnection is cleared on every exit. IP_Addr goes through
-    ''' inet_addr, so it has to be a dotted IPv4 address. The callback is registered again for each
-    ''' new connection id.
+    ''' options.PingTimeout. Returns -1 on a failed ping (one that cannot be sent too), a failed
+    ''' connect, or a call made while another is running. DuringReconnection is cleared on every
+    ''' exit. IP_Addr goes through inet_addr, so it has to be a dotted IPv4 address. The callback is
+    ''' registered again for each new connection id.
     ''' </summary>
     Private Function myConnectTCP(ByVal IP_Addr As String, ByVal IP_Port As Long, ByVal Timeout As Integer, ByVal Protocol As Integer) As Long
 
