@@ -6,8 +6,8 @@ Class ClassQueuesHandler
     ''' <summary>
     ''' The first call always picks QueryLoop. While Retry is True the previous type is returned
     ''' again. Otherwise pending reads come before writes. With both empty, the type steps to the
-    ''' next QueryTypes value and wraps to QueryRead above 3, which depends on the enum's numeric
-    ''' order.
+    ''' next QueryTypes value and wraps to QueryRead above QueryLoop, which depends on the enum's
+    ''' numeric order.
     ''' </summary>
     Public Function getNext(ByVal WriteBufferCount, ByVal ReadBufferCount) As UCModbusNet.QueryTypes
         On Error Resume Next
@@ -22,7 +22,7 @@ Class ClassQueuesHandler
                         qt = UCModbusNet.QueryTypes.Querywrite
                     Else
                         qt = qt + 1
-                        If qt > 3 Then qt = UCModbusNet.QueryTypes.QueryRead
+                        If qt > UCModbusNet.QueryTypes.QueryLoop Then qt = UCModbusNet.QueryTypes.QueryRead
                     End If
                 End If
             End If

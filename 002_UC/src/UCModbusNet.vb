@@ -333,7 +333,8 @@ Public Class UCModbusNet
 #Region "    Events procedures       "
 
     ''' <summary>
-    ''' Window message 1025 wakes the notification wait. Every message still reaches the base class.
+    ''' The driver's MODBUSDLL_RESPONSE_MSG wakes the notification wait. Every message still reaches
+    ''' the base class.
     ''' </summary>
     Protected Overrides Sub WndProc(ByRef m As Message)
         Dim value As Integer
@@ -341,7 +342,7 @@ Public Class UCModbusNet
 
 
         value = m.Msg
-        If value = 1025 Then
+        If value = MODBUSDLL_RESPONSE_MSG Then
             Dim mythread As Integer
             mythread = Thread.CurrentThread.ManagedThreadId
             DebugString("WndProc ThreadID is " & mythread & vbCrLf, DebugLevelType.Detailed)
@@ -3216,8 +3217,8 @@ errors:
         MaxPollingMsgCounter = 1
 
         options.WaitNextPing = DefaultWaitNextPing
-        options.PingTimeout = 500
-        options.WaitFirstPing = 5
+        options.PingTimeout = DefaultPingTimeout
+        options.WaitFirstPing = defaultWaitFirstPing
 
 
     End Sub
