@@ -468,8 +468,8 @@ Public Class UCModbusNet
             Activated = m_Activated
         End Get
 
-        Set(ByVal p_vNetID As Byte)
-            m_Activated = p_vNetID
+        Set(ByVal Value As Byte)
+            m_Activated = Value
 
         End Set
     End Property
@@ -478,8 +478,8 @@ Public Class UCModbusNet
             lPassword = m_lPassword
         End Get
 
-        Set(ByVal p_vNetID As Integer)
-            m_lPassword = p_vNetID
+        Set(ByVal Value As Integer)
+            m_lPassword = Value
 
         End Set
     End Property
@@ -490,8 +490,8 @@ Public Class UCModbusNet
             PingTimeout = m_PingTimeout
         End Get
 
-        Set(ByVal FifoMode As Integer)
-            m_PingTimeout = FifoMode
+        Set(ByVal Value As Integer)
+            m_PingTimeout = Value
         End Set
     End Property
 
@@ -503,9 +503,9 @@ Public Class UCModbusNet
             WaitNextPing = options.WaitNextPing
         End Get
 
-        Set(ByVal p_vNetID As Integer)
+        Set(ByVal Value As Integer)
 
-            options.WaitNextPing = p_vNetID
+            options.WaitNextPing = Value
 
 
         End Set
@@ -520,9 +520,9 @@ Public Class UCModbusNet
             Return options.isDBCom1
         End Get
 
-        Set(ByVal p_vNetID As Boolean)
+        Set(ByVal Value As Boolean)
 
-            options.isDBCom1 = p_vNetID
+            options.isDBCom1 = Value
         End Set
     End Property
 
@@ -532,9 +532,9 @@ Public Class UCModbusNet
             isDBCom2 = options.isDBCom2
         End Get
 
-        Set(ByVal p_vNetID As Boolean)
+        Set(ByVal Value As Boolean)
 
-            options.isDBCom2 = p_vNetID
+            options.isDBCom2 = Value
 
         End Set
     End Property
@@ -545,8 +545,8 @@ Public Class UCModbusNet
             isDBCom4 = options.isDBCom4
         End Get
 
-        Set(ByVal p_vNetID As Boolean)
-            options.isDBCom4 = p_vNetID
+        Set(ByVal Value As Boolean)
+            options.isDBCom4 = Value
         End Set
     End Property
 
@@ -555,9 +555,9 @@ Public Class UCModbusNet
             isDBCom8 = options.isDBCom8
         End Get
 
-        Set(ByVal p_vNetID As Boolean)
+        Set(ByVal Value As Boolean)
 
-            options.isDBCom8 = p_vNetID
+            options.isDBCom8 = Value
 
         End Set
     End Property
@@ -572,12 +572,12 @@ Public Class UCModbusNet
             ShouldPause = pShouldPause
         End Get
 
-        Set(ByVal p_vNetID As Boolean)
+        Set(ByVal Value As Boolean)
             On Error Resume Next
-            If Not (pShouldPause = p_vNetID) Then
-                pShouldPause = p_vNetID
+            If Not (pShouldPause = Value) Then
+                pShouldPause = Value
                 NotifyPropertyChanged("ShouldPause")
-                DebugString("ShoulldPause is set to : " & p_vNetID & vbCrLf, DebugLevelType.Functional)
+                DebugString("ShoulldPause is set to : " & Value & vbCrLf, DebugLevelType.Functional)
 
                 If pShouldPause = False Then
                     Dim taskid As String = GenerateGUID()
@@ -596,10 +596,10 @@ Public Class UCModbusNet
             ResetTibbo = pResetTibbo
         End Get
 
-        Set(ByVal p_vNetID As Boolean)
+        Set(ByVal Value As Boolean)
             On Error Resume Next
-            If Not (pResetTibbo = p_vNetID) Then
-                pResetTibbo = p_vNetID
+            If Not (pResetTibbo = Value) Then
+                pResetTibbo = Value
                 NotifyPropertyChanged("ResetTibbo")
             End If
         End Set
