@@ -48,11 +48,7 @@ Class ClassUC
             On Error Resume Next
             'used when retrieving value of a property, on the right side of an assignment.
             'Syntax: Debug.Print X.UC
-            If IsReference(mvarUC) Then
-                UC = mvarUC
-            Else
-                UC = mvarUC
-            End If
+            UC = mvarUC
         End Get
         Set(ByVal Value As UCModbusNet)
             On Error Resume Next

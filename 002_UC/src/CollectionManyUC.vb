@@ -20,11 +20,7 @@ Class CollectionManyUC
         objNewMember = New ClassUC
         'fixe les caracteristiques de l'objet a creer
         objNewMember.Key = Key
-        If IsReference(UC) Then
-            objNewMember.UC = UC
-        Else
-            objNewMember.UC = UC
-        End If
+        objNewMember.UC = UC
         objNewMember.hWnd = hWnd
         objNewMember.lpPrevWndProc = lpPrevWndProc
         If Len(sKey) = 0 Then

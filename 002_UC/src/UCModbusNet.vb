@@ -580,7 +580,6 @@ Public Class UCModbusNet
                 DebugString("ShoulldPause is set to : " & Value & vbCrLf, DebugLevelType.Functional)
 
                 If pShouldPause = False Then
-                    Dim taskid As String = GenerateGUID()
                     ConditionalToSend(False)
                 End If
             End If
@@ -1845,7 +1844,6 @@ errors:
             SetTibboBaudRate(BdRate, Definitif)
             Return 0
         Else
-            lpCurrentSerialConfig = Nothing
             lpCurrentSerialConfig = New ModuleModBus.SerialConfig()
 
 
@@ -2245,7 +2243,6 @@ errors:
 
         IdConnect = 0
         TempAnswer = -1
-        Dim b(20) As Byte
 
 
         If pingClient IsNot Nothing Then pingClient.Dispose()
@@ -2352,7 +2349,6 @@ errors:
         NumberOfInstalledDevices = NumberOfLineDevices()
 
 
-        newString = "test"
         For j = 0 To NumberOfInstalledDevices - 1
             newString = "0123456789012345678901234567890123456789012345678901234567890"
             ' GetLineDeviceName fills the preset string. The placeholder only gives it a length
@@ -2720,7 +2716,6 @@ errors:
                     FirstTimeRt = cl.Item(Localindex).ToRetry
                 Else
 
-                    Current2 = Localindex
                     Current2 = cl.Item(Localindex).TPLCmd
                     Retry2 = cl.Item(Localindex).ToRetry
                 End If
@@ -3347,9 +3342,6 @@ errors:
                 DebugString("Timer1_Elapsed::Entered Timer1_Elapsed , thread name " & GetThreadName() & " Events in collection: " & count & vbCrLf, DebugLevelType.Functional)
 
 
-                EventsToRaise = New ClassEventToRaise
-
-
                 EventsToRaise = ColEventsToRaise.Item(1)
                 ColEventsToRaise.Remove(1)
                 DebugString("Timer1_Elapsed:Event EventsToRaise:" & count & "type received: " & EventsToRaise.EventType & vbCrLf, DebugLevelType.Functional)
@@ -3447,7 +3439,6 @@ errors:
 
                     While (ColEventsToRaise.Count > 0)
 
-                        EventsToRaise = New ClassEventToRaise
                         Monitor.Enter(ColEventsToRaise)
                         EventsToRaise = ColEventsToRaise.Item(1)
                         ColEventsToRaise.Remove(1)
