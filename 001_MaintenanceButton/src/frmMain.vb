@@ -103,7 +103,7 @@ Public Class frmMain
             ' Colons and slashes are stripped so the culture's time and date can sit in a file
             ' name, e.g. 14:05:09 becomes 140509. Other separators stay.
             timeStr = Now.ToLongTimeString.Replace(":", "")
-            currentDate = Now.ToShortDateString.ToString.Replace("/", "")
+            currentDate = Now.ToShortDateString.Replace("/", "")
             backupStr = currentDate & "_" & timeStr
             ' This is the default archive path without its extension,
             ' <folder>\Backup\backup_<date>_<time>. Browse offers the same name.
@@ -136,7 +136,6 @@ Public Class frmMain
             versionMinor = version.Minor
             versionMajor = version.Major
             appVersionFormattedStr = versionMajor & "." & versionMinor & "." & versionBuild
-            version = Nothing
 
             'Set form caption
             Me.Text = FORM_CAPTION
@@ -225,7 +224,7 @@ Public Class frmMain
     ''' Order matters here. Backups are requested and waited for before zip.exe starts, and they are
     ''' deleted only after it exits. All paths are joined with single spaces into one command line.
     ''' </summary>
-    Private Sub btnOK_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnBackup.Click
+    Private Sub btnBackup_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnBackup.Click
         Dim NumOfAMEDays As Integer
         Dim AmeFileList, ZipFileList, MediaFileList, ImportFileList, ReportsList, FileList As String
         Dim BackupMdbFileName, AmeFolder, JournalFileName As String
@@ -378,7 +377,7 @@ Public Class frmMain
 
     End Sub
 
-    Private Sub btnCancel_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnExit.Click
+    Private Sub btnExit_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnExit.Click
         Try
             Call Form_Unload()
         Catch ex As Exception
@@ -397,7 +396,7 @@ Public Class frmMain
             ' Convert the date format from DDMMYYYY to DDMMMYYYY format.
             Dim yyyy, MMM, DD, MM As String
 
-            MM = CStr(strDate.Substring(2, 2))
+            MM = strDate.Substring(2, 2)
             Select Case MM
 
                 ' Convert the date to AM5 format.
