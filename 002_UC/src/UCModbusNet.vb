@@ -48,7 +48,6 @@ Public Class UCModbusNet
 
     Public Delegate Function CallBack(ByVal result As Boolean) As Boolean
 
-    Private Delegate Sub WorkerEventHandler()
 
     Private Sub timer1_Disposed(ByVal sender As Object, ByVal e As System.EventArgs) Handles timer1.Disposed
 
@@ -2985,7 +2984,7 @@ errors:
 
         Dim r As Boolean
 
-        Dim timeouts As Long
+        Dim answer As Long
 
         On Error GoTo errors
 
@@ -2997,19 +2996,19 @@ errors:
                 RaiseEventAsync(New errortrtClass("--1", Now & " Reset Tibbo No:" & TCPReconnectCount, "UCModbusNet WriteData"), ToSendasyncOp)
 
                 If System.Net.IPAddress.TryParse(pIP_Addr, Nothing) Then
-                    timeouts = Shell(myLocalPath & "\udp_conf.exe /ip:" & pIP_Addr & " /cd:_LR /ex", AppWinStyle.MinimizedFocus)
-                    timeouts = AsyncShell.WaitOnProgram(timeouts, False)
+                    answer = Shell(myLocalPath & "\udp_conf.exe /ip:" & pIP_Addr & " /cd:_LR /ex", AppWinStyle.MinimizedFocus)
+                    answer = AsyncShell.WaitOnProgram(answer, False)
                 End If
 
             End If
 
-            timeouts = myConnectTCP(pIP_Addr, pIP_Port, pTimeout, pProtocol)
+            answer = myConnectTCP(pIP_Addr, pIP_Port, pTimeout, pProtocol)
             NbReconnect = NbReconnect + 1
 
             If isDBCom4 Then
-                RaiseDebugInfoEvent(Now & " " & pIP_Addr & " Reconnect result " & timeouts & " Number:" & NbReconnect, m_NetID)
+                RaiseDebugInfoEvent(Now & " " & pIP_Addr & " Reconnect result " & answer & " Number:" & NbReconnect, m_NetID)
             End If
-            r = (timeouts <> -1)
+            r = (answer <> -1)
 
 
         ElseIf isMODEM Then
@@ -3019,7 +3018,7 @@ errors:
             RaiseDebugInfoEvent(Now & " Close Connection  COM" & myport, m_NetID)
 
             'desactivate by dll
-            timeouts = CloseConnection(IdConnect)
+            answer = CloseConnection(IdConnect)
 
 
             System.Threading.Thread.Sleep(DefaultPingTimeout) 'Epson need this
@@ -3037,14 +3036,14 @@ errors:
             DebugString("Before ConnectDDS" & vbCrLf, DebugLevelType.Functional)
 
 
-            timeouts = new2ConnectDDS(0, myport, myTimeout, lpSerialConfig, myProtocol, lpPasswordParams)
+            answer = new2ConnectDDS(0, myport, myTimeout, lpSerialConfig, myProtocol, lpPasswordParams)
             DebugString("After ConnectDDS" & vbCrLf, DebugLevelType.Functional)
 
             If isDBCom4 Then
-                RaiseDebugInfoEvent(Now & " ReOpen Connection COM" & myport & " result " & timeouts, m_NetID)
+                RaiseDebugInfoEvent(Now & " ReOpen Connection COM" & myport & " result " & answer, m_NetID)
             End If
-            If timeouts <> (-1) Then
-                IdConnect = timeouts
+            If answer <> (-1) Then
+                IdConnect = answer
                 SetCallback(IdConnect, mycallbackfunc)
 
                 r = True
@@ -3219,16 +3218,15 @@ errors:
     End Sub
 
     Public Sub InitializeThreadsAndMutexes()
-        Dim BT_handles As Integer
-        Dim doWorkOverpass As WorkerEventHandler
+        Dim maxWorkerThreads As Integer
         Dim worker1IsNew As Boolean
         Dim completionPortThreads As Integer
 
         DebugString("Entered InitializeThreadsAndMutexes" & vbCrLf, DebugLevelType.Functional)
 
         Try
-            ThreadPool.GetMaxThreads(BT_handles, completionPortThreads)
-            DebugString(" MaxThreads is: " & BT_handles & vbCrLf, DebugLevelType.Functional)
+            ThreadPool.GetMaxThreads(maxWorkerThreads, completionPortThreads)
+            DebugString(" MaxThreads is: " & maxWorkerThreads & vbCrLf, DebugLevelType.Functional)
 
 
             ' The events exist before ToSend starts, because its first WaitOne uses ToSendMutex.
@@ -3249,7 +3247,6 @@ errors:
             ToSendasyncOp = AsyncOperationManager.CreateOperation(GenerateGUID)
 
 
-            doWorkOverpass = New WorkerEventHandler(AddressOf ToSend)
 
             myThread = New System.Threading.Thread(AddressOf ToSend)
             myThread.Start()
